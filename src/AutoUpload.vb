@@ -177,7 +177,7 @@ Public Class AutoUpload
 
         Try
             ' effettuo il ctr delle dir
-            For Each dir In My.Computer.FileSystem.GetDirectories(cart)
+            For Each dir As String In My.Computer.FileSystem.GetDirectories(cart)
 
                 verificaFile(dir)
 
@@ -291,12 +291,6 @@ Public Class AutoUpload
 
         AggiungiFile(var, percorso, percorso)
 
-        For Each sotto In My.Computer.FileSystem.GetDirectories(percorso)
-
-            AggiungiFile(var, sotto, percorso)
-
-        Next
-
         Using sw As System.IO.StreamWriter = New StreamWriter(My.Computer.FileSystem.SpecialDirectories.Temp & "\elenco.csv", False)
             sw.Write(var)
 
@@ -322,7 +316,7 @@ Public Class AutoUpload
 
     Private Sub CreaElencoFileToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles CreaElencoFileToolStripMenuItem1.Click
 
-        Dim percorso As String = "C:\Progetti\AvvisiClient\AvvisiClient\bin\Release"
+        Dim percorso As String = "\Progetti\AvvisiClient\AvvisiClient\bin\Release"
         Me.TextBox1.Text = CreaElencoFile(percorso)
 
     End Sub
@@ -418,11 +412,11 @@ Public Class AutoUpload
 
         ' deposito anche l'eseguibile AutoUpdate???
         Mess("Trasferimento file AutoUpdate.exe su ftp ....")
-        depositaFile("C:\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe")
+        depositaFile("\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe")
 
         ' Inserisco il record in Avvisi
         Mess("Aggiorno dati aggiornamento su Azure")
-        Dim relSetup As System.Version = System.Version.Parse(System.Diagnostics.FileVersionInfo.GetVersionInfo("C:\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe").FileVersion)
+        Dim relSetup As System.Version = System.Version.Parse(System.Diagnostics.FileVersionInfo.GetVersionInfo("\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe").FileVersion)
 
         Mess("Release Setup " & relSetup.ToString)
         aggiornaAzure("avvisiclient", NomefileSetup, rel, destinatario, relSetup.ToString)
@@ -550,7 +544,7 @@ Public Class AutoUpload
         res = StoredProcedureTable("SPApp0InsReleaseAvvisi", con, param, 60)
 
         If Not res Is Nothing AndAlso res.Rows.Count = 1 Then
-            Mess("Inserimento nuova release: id=" & res(0)(0).ToString & " rel=" & rel.ToString & " App=" & APP & " NomeFile=" & Path.GetFileName(nomefile))
+            Mess("Inserimento nuova release: id=" & res.Rows(0)(0).ToString & " rel=" & rel.ToString & " App=" & APP & " NomeFile=" & Path.GetFileName(nomefile))
         End If
 
         con.Dispose()
@@ -670,7 +664,7 @@ Public Class AutoUpload
 
         Me.StrumentiToolStripMenuItem.HideDropDown()
 
-        Dim percorso As String = "C:\Progetti\AvvisiClient\AvvisiClient\bin\Release"
+        Dim percorso As String = "\Progetti\AvvisiClient\AvvisiClient\bin\Release"
         Dim destinazione As String = "ftp://ftp.updates.example/updates.example/AvvisiUpdate"
 
         CreaZipAvvisi(percorso, destinazione)
@@ -710,7 +704,7 @@ Public Class AutoUpload
                 End
 
             Case "zippa"
-                Dim percorso As String = "C:\Progetti\AvvisiClient\AvvisiClient\bin\x86\Release"
+                Dim percorso As String = "\Progetti\AvvisiClient\AvvisiClient\bin\x86\Release"
                 Dim destinazione As String = "ftp://ftp.updates.example/updates.example/AvvisiUpdate"
 
                 CreaZipAvvisi(percorso, destinazione, "ALL")
@@ -737,7 +731,7 @@ Public Class AutoUpload
     ' Aggiorna la versione su ftp e su Azure
     Private Sub NuovoAvvisiPerUnUtenteToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles UnClienteToolStripMenuItem.Click
 
-        Dim percorso As String = "C:\Progetti\AvvisiClient\AvvisiClient\bin\Release"
+        Dim percorso As String = "\Progetti\AvvisiClient\AvvisiClient\bin\Release"
         Dim destinazione As String = "ftp://ftp.updates.example/updates.example/AvvisiUpdate"
         Me.FormBorderStyle = Windows.Forms.FormBorderStyle.None
         Dim impresa As String = InputBox("Immettere il Codice Impresa da Aggiornare").ToUpper
@@ -854,7 +848,7 @@ Public Class AutoUpload
         App.NomeCompleto = "Avvisi Distribuzione"
         App.ZipName = "AvvisiSetup2.7z"
         ' Percorso dove creare e pubblicare l'app
-        App.PercorsoRelease = "C:\Users\utente\Documents\Visual Studio 2013\Projects\ClassLibrary1\ClassLibrary1\bin\Release"
+        App.PercorsoRelease = "\Users\utente\Documents\Visual Studio 2013\Projects\ClassLibrary1\ClassLibrary1\bin\Release"
         App.PercorsoFtp = "ftp://ftp.updates.example/updates.example/AvvisiUpdateDistr" ' cartella su ftp
 
         Return App
@@ -904,11 +898,11 @@ Public Class AutoUpload
 
         ' deposito anche l'eseguibile AutoUpdate???
         Mess("Trasferimento file AutoUpdate.exe su ftp ....")
-        depositaFile("C:\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe")
+        depositaFile("\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe")
 
         ' Inserisco il record in Avvisi
         Mess("Aggiorno dati aggiornamento su Azure")
-        Dim relSetup As System.Version = System.Version.Parse(System.Diagnostics.FileVersionInfo.GetVersionInfo("C:\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe").FileVersion)
+        Dim relSetup As System.Version = System.Version.Parse(System.Diagnostics.FileVersionInfo.GetVersionInfo("\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe").FileVersion)
 
         Mess("Release Setup " & relSetup.ToString)
         aggiornaAzure(App.Nome, NomefileSetup, rel, destinatario, relSetup.ToString)

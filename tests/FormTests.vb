@@ -1,0 +1,84 @@
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+' Jobs of the main window that need no server: start, parameters, credentials, file list.
+Public Class FormTests
+
+    ' Shows the main window as the program does (its default instance) and lets it handle Load and Shown.
+    Friend Shared Function MainWindow() As AutoUpload
+        Dim f As AutoUpload = Global.AutoUpdate.My.MyProject.Forms.AutoUpload
+        f.Show()
+        For i As Integer = 1 To 20
+            Application.DoEvents()
+        Next
+        Return f
+    End Function
+
+    <Fact>
+    Public Sub StartsInShellModeWithUserMenusOnly()
+        Dim f As AutoUpload = MainWindow()
+        f.MenuStrip1.Refresh()
+
+        Assert.StartsWith("Auto Upload ver ", f.Text)
+        Assert.Contains(" shell" & vbCrLf, f.TextBox1.Text)
+        Assert.Contains(f.Text, f.TextBox1.Text)
+        Assert.True(f.MenuStrip1.Visible)
+        Assert.True(f.StrumentiToolStripMenuItem.Visible)
+        Assert.True(f.InstallaToolStripMenuItem1.Visible)
+        Assert.False(f.CreaSetup.Visible)
+        Assert.False(f.DistribuzioneToolStripMenuItem1.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsParametersFromKeyValuePairs()
+        Dim f As New AutoUpload
+        Dim param As New Collections.ObjectModel.Collection(Of String)
+        param.Add("command=zippa;usersql=utente;passwordsql=segreta;user=ftpuser;password=ftppass;nomeapp=Prova")
+
+        f.CaricaParametri(param)
+
+        Assert.Equal("zippa", f._command)
+        Assert.Equal("utente", f._userSql)
+        Assert.Equal("segreta", f._passwordSql)
+        Assert.Equal("ftpuser", f._user)
+        Assert.Equal("ftppass", f._password)
+        Assert.Equal("Auto Update Prova", f.Text)
+    End Sub
+
+    <Fact>
+    Public Sub CredentialsDialogFillsTheRunningMainWindow()
+        Dim f As AutoUpload = MainWindow()
+        Dim d As Dati = Global.AutoUpdate.My.MyProject.Forms.Dati
+        d.Show()
+        d.ComboBox1.Text = "Installa"
+        d.TextBox1.Text = "amministratore"
+        d.TextBox2.Text = "sqlpass"
+        d.TxtUserFTP.Text = "ftpuser"
+        d.TxtPasswordFtp.Text = "ftppass"
+
+        d.Button1.PerformClick()
+
+        Assert.Equal("Installa", f._command)
+        Assert.Equal("amministratore", f._userSql)
+        Assert.Equal("sqlpass", f._passwordSql)
+        Assert.Equal("ftpuser", f._user)
+        Assert.Equal("ftppass", f._password)
+    End Sub
+
+    <Fact>
+    Public Sub ListsEachReleaseFileOnce()
+        Dim root As String = Path.Combine(Path.GetTempPath(), "elenco-test")
+        If Directory.Exists(root) Then Directory.Delete(root, True)
+        Directory.CreateDirectory(Path.Combine(root, "sub", "deep"))
+        File.WriteAllText(Path.Combine(root, "a.exe"), "a")
+        File.WriteAllText(Path.Combine(root, "sub", "b.dll"), "b")
+        File.WriteAllText(Path.Combine(root, "sub", "deep", "c.txt"), "c")
+
+        Dim elenco As String = New AutoUpload().CreaElencoFile(root)
+
+        Dim sep As String = Path.DirectorySeparatorChar
+        Assert.Equal({"a.exe;", "b.dll;" & sep & "sub", "c.txt;" & sep & "sub" & sep & "deep"},
+                     elenco.Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries).OrderBy(Function(l) l))
+        Assert.Equal(elenco, File.ReadAllText(Path.Combine(Path.GetTempPath(), "elenco.csv")))
+    End Sub
+
+End Class
