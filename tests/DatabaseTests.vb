@@ -1,23 +1,11 @@
-Imports System.Reflection
-
 ' The database avvisi as the program calls it, against the SQL Server stand-in that stubs/start runs.
 Public Class DatabaseTests
 
-    Friend Const AdminUser As String = "amministratore"
-    Friend Const AdminPassword As String = "admin-pw"
-
-    Private ReadOnly _f As New AutoUpload With {._userSql = AdminUser, ._passwordSql = AdminPassword}
+    Private ReadOnly _f As AutoUpload = Amministratore()
     Private ReadOnly _app As String = "prova" & Guid.NewGuid().ToString("N").Substring(0, 8)
 
-    ' Calls one of the window's own private methods, as its menus and commands do.
-    Friend Shared Function Chiama(f As AutoUpload, metodo As String, ParamArray args As Object()) As Object
-        Return GetType(AutoUpload).GetMethod(metodo, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(f, args)
-    End Function
-
     Private Function UltimaRelease(destinatario As String) As String()
-        Dim args As Object() = {_app, "", destinatario}
-        Dim rel As String = Chiama(_f, "OttieniRelease", args)
-        Return {rel, args(1)}
+        Return Aiuti.UltimaRelease(_f, _app, destinatario)
     End Function
 
     <Fact>
