@@ -19,6 +19,7 @@ Public Class DatabaseTests
         Chiama(_f, "aggiornaAzure", _app, "/tmp/AvvisiSetup1.2.3.4.zip", "1.2.3.4", "ALL", "1.0.0.0")
 
         Assert.Matches("Inserimento nuova release: id=\d+ rel=1.2.3.4 App=" & _app & " NomeFile=AvvisiSetup1.2.3.4.zip", _f.TextBox1.Text)
+        Assert.DoesNotContain("Errore", _f.TextBox1.Text)
         Assert.Equal({"1.2.3.4", "AvvisiSetup1.2.3.4.zip"}, UltimaRelease("ALL"))
         Assert.Equal({"1.2.3.4", "AvvisiSetup1.2.3.4.zip"}, UltimaRelease("IMPRESA9"))
     End Sub

@@ -128,7 +128,8 @@ Public Class TdsSession
             Case "spapp0insreleaseavvisi"
                 Dim id As Integer = _db.Inserisci(p("@app"), p("@release"), p("@DataRilascio"), p("@destinatario"),
                                                   p("@NomeFile"), p("@RelSetup"))
-                w.Write({&H81, 1, 0, 0, 0, 0, 0, 0, 0, &H26, 4})
+                ' one nullable INTN column: SqlClient reads a column that is not nullable as fixed INT4
+                w.Write({&H81, 1, 0, 0, 0, 0, 0, 1, 0, &H26, 4})
                 BVarChar(w, "id")
                 w.Write({&HD1, 4})
                 w.Write(id)
