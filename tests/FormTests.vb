@@ -3,8 +3,9 @@
 ' Jobs of the main window that need no server: start, parameters, credentials, file list.
 Public Class FormTests
 
-    ' Shows the main window as the program does (its default instance) and lets it handle Load and Shown.
+    ' Starts the main window anew as the program does (its default instance) and lets it handle Load and Shown.
     Friend Shared Function MainWindow() As AutoUpload
+        Global.AutoUpdate.My.MyProject.Forms.AutoUpload = Nothing
         Dim f As AutoUpload = Global.AutoUpdate.My.MyProject.Forms.AutoUpload
         f.Show()
         For i As Integer = 1 To 20
@@ -13,10 +14,24 @@ Public Class FormTests
         Return f
     End Function
 
+    ' Repaints the menu bar, as the window does when it is shown or uncovered, and waits until it is painted.
+    Private Shared Sub Ridisegna(menu As MenuStrip)
+        Dim dipinto As Boolean = False
+        Dim segna As PaintEventHandler = Sub() dipinto = True
+        AddHandler menu.Paint, segna
+        menu.Invalidate()
+        Dim limite As Date = Now.AddSeconds(5)
+        While Not dipinto AndAlso Now < limite
+            Application.DoEvents()
+            Threading.Thread.Sleep(10)
+        End While
+        RemoveHandler menu.Paint, segna
+    End Sub
+
     <Fact>
-    Public Sub StartsInShellModeWithUserMenusOnly()
+    Public Sub StartsInShellModeWithAdminMenusForAdminOnly()
         Dim f As AutoUpload = MainWindow()
-        f.MenuStrip1.Refresh()
+        Ridisegna(f.MenuStrip1)
 
         Assert.StartsWith("Auto Upload ver ", f.Text)
         Assert.Contains(" shell" & vbCrLf, f.TextBox1.Text)
@@ -24,8 +39,14 @@ Public Class FormTests
         Assert.True(f.MenuStrip1.Visible)
         Assert.True(f.StrumentiToolStripMenuItem.Visible)
         Assert.True(f.InstallaToolStripMenuItem1.Visible)
-        Assert.False(f.CreaSetup.Visible)
-        Assert.False(f.DistribuzioneToolStripMenuItem1.Visible)
+        Assert.False(f.CreaSetup.Available)
+        Assert.False(f.DistribuzioneToolStripMenuItem1.Available)
+
+        f._userSql = "Amministratore"
+        Ridisegna(f.MenuStrip1)
+
+        Assert.True(f.CreaSetup.Available)
+        Assert.True(f.DistribuzioneToolStripMenuItem1.Available)
     End Sub
 
     <Fact>
