@@ -29,11 +29,16 @@ Public Class PublishInstallTests
     Private Function PubblicaPerCliente(cartella As String) As String
         Dim rel As String = NuovaRelease(Avvisi, "Avvisi Client.exe")
         _f.CreaZipAvvisi(Avvisi, "", "cliente")
-        Directory.CreateDirectory(cartella)
-        File.WriteAllText(Path.Combine(cartella, "vecchia.txt"), "")
-        File.Delete(Avviato("Avvisi Client.exe"))
+        InstallazionePrecedente(cartella, "Avvisi Client.exe")
         Return rel
     End Function
+
+    ' An earlier install in the app's folder, and its program not yet run.
+    Private Shared Sub InstallazionePrecedente(cartella As String, eseguibile As String)
+        Directory.CreateDirectory(cartella)
+        File.WriteAllText(Path.Combine(cartella, "vecchia.txt"), "")
+        File.Delete(Avviato(eseguibile))
+    End Sub
 
     ' The release is installed, the earlier one kept aside, both shortcuts written, the program run and the zip gone.
     Private Sub Installata(cartella As String, eseguibile As String, link As String, rel As String, zip As String)
@@ -137,9 +142,7 @@ Public Class PublishInstallTests
     Public Sub InstallaDistribuzioneMenuInstallsDistr()
         Dim rel As String = NuovaRelease(Distribuzione, "AvvisiDistribuzione.exe")
         _f.CreaZip(_f.AppDistribuzione(), "cliente")
-        Directory.CreateDirectory("/opt/AvvisiDistribuzione")
-        File.WriteAllText("/opt/AvvisiDistribuzione/vecchia.txt", "")
-        File.Delete(Avviato("AvvisiDistribuzione.exe"))
+        InstallazionePrecedente("/opt/AvvisiDistribuzione", "AvvisiDistribuzione.exe")
         Dim f As New AutoUpload With {._userSql = "cliente", ._passwordSql = "cliente-pw"}
 
         Chiama(f, "DistribuzioneToolStripMenuItem1_Click", Nothing, EventArgs.Empty)
