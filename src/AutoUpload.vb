@@ -79,7 +79,7 @@ Public Class AutoUpload
 
             OttieniRelease("avvisiclient", rel, _userSql)
 
-            Dim Fname As String = "http://www.updates.example/AvvisiUpdate/" & rel
+            Dim Fname As String = "https://www.updates.example/AvvisiUpdate/" & rel
 
             If My.Computer.FileSystem.FileExists(fn) Then
                 My.Computer.FileSystem.DeleteFile(fn)
@@ -651,14 +651,27 @@ Public Class AutoUpload
         ' Copio su ftp
 
         ' Caricamento  
-        Dim ftp As System.Net.WebClient = New WebClient()
-        ftp.Credentials = New NetworkCredential(_user, _password)
+        Using ftp As System.Net.WebClient = New FtpSicuro()
+            ftp.Credentials = New NetworkCredential(_user, _password)
 
-        Dim uploadedFile As Uri = New Uri("ftp://ftp.updates.example/updates.example/AvvisiUpdate/" & Path.GetFileName(nomefile))
-        ftp.UploadFile(uploadedFile, nomefile)
+            Dim uploadedFile As Uri = New Uri("ftp://ftp.updates.example/updates.example/AvvisiUpdate/" & Path.GetFileName(nomefile))
+            ftp.UploadFile(uploadedFile, nomefile)
+        End Using
 
 
     End Sub
+
+    ' WebClient che usa ftp su TLS (credenziali e file cifrati)
+    Private Class FtpSicuro
+        Inherits WebClient
+
+        Protected Overrides Function GetWebRequest(address As Uri) As WebRequest
+            Dim req As FtpWebRequest = CType(MyBase.GetWebRequest(address), FtpWebRequest)
+            req.EnableSsl = True
+            Return req
+        End Function
+
+    End Class
 
     Private Sub CreaZipToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles TuttiToolStripMenuItem.Click
 
@@ -925,7 +938,7 @@ Public Class AutoUpload
 
             OttieniRelease(App.Nome, rel, _userSql)
 
-            Dim Fname As String = "http://www.updates.example/AvvisiUpdate/" & rel
+            Dim Fname As String = "https://www.updates.example/AvvisiUpdate/" & rel
             Dim fn As String = My.Computer.FileSystem.SpecialDirectories.MyDocuments & "\" & rel
 
             If My.Computer.FileSystem.FileExists(fn) Then

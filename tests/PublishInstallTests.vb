@@ -19,8 +19,8 @@ Public Class PublishInstallTests
     ' The release is on the web site, beside AutoUpdate.exe, and ver gives it to the destinatario.
     Private Sub Pubblicata(app As String, rel As String, zip As String, destinatario As String)
         Using web As New WebClient
-            Assert.NotEmpty(web.DownloadData("http://www.updates.example/AvvisiUpdate/" & zip))
-            Assert.NotEmpty(web.DownloadData("http://www.updates.example/AvvisiUpdate/AutoUpdate.exe"))
+            Assert.NotEmpty(web.DownloadData("https://www.updates.example/AvvisiUpdate/" & zip))
+            Assert.NotEmpty(web.DownloadData("https://www.updates.example/AvvisiUpdate/AutoUpdate.exe"))
         End Using
         Assert.Equal({rel, zip}, UltimaRelease(_f, app, destinatario))
     End Sub
