@@ -134,6 +134,8 @@ Public Class AutoUpload
                 Compression.ZipFile.ExtractToDirectory(fn, _cartellaAPP)
             Catch ex As Exception
                 Mess("Errore Estrazione files dallo zip: " & ex.Message)
+                Threading.Thread.Sleep(10000)
+                Exit Sub
             End Try
 
             ' CReo l'icona sul desktop
@@ -419,7 +421,7 @@ Public Class AutoUpload
         Dim relSetup As System.Version = System.Version.Parse(System.Diagnostics.FileVersionInfo.GetVersionInfo("\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe").FileVersion)
 
         Mess("Release Setup " & relSetup.ToString)
-        aggiornaAzure("avvisiclient", NomefileSetup, rel, destinatario, relSetup.ToString)
+        If Not aggiornaAzure("avvisiclient", NomefileSetup, rel, destinatario, relSetup.ToString) Then Exit Sub
 
         Mess("Operazione Completata")
 
@@ -471,7 +473,7 @@ Public Class AutoUpload
 
         Mess("Release Setup " & relSetup.ToString)
 
-        aggiornaAzure("distr", NomefileSetup, rel, destinatario, relSetup.ToString)
+        If Not aggiornaAzure("distr", NomefileSetup, rel, destinatario, relSetup.ToString) Then Exit Sub
 
         Mess("Operazione Completata")
 
@@ -528,7 +530,7 @@ Public Class AutoUpload
     End Function
 
     ' effettua l'inserimento sul database aVVISI x far vedere che è stata aggiunta una release al sistema 
-    Private Sub aggiornaAzure(APP As String, nomefile As String, rel As String, destinatario As String, relSetup As String)
+    Private Function aggiornaAzure(APP As String, nomefile As String, rel As String, destinatario As String, relSetup As String) As Boolean
 
         Dim con As SqlConnection = New SqlConnection("Data Source=tcp:sqlserver.example,1433;Initial Catalog=avvisi;user=" & _userSql.Trim & ";password=" & _passwordSql & ";Encrypt=Yes")
 
@@ -543,7 +545,8 @@ Public Class AutoUpload
         Dim res As DataTable
         res = StoredProcedureTable("SPApp0InsReleaseAvvisi", con, param, 60)
 
-        If Not res Is Nothing AndAlso res.Rows.Count = 1 Then
+        aggiornaAzure = Not res Is Nothing AndAlso res.Rows.Count = 1
+        If aggiornaAzure Then
             Mess("Inserimento nuova release: id=" & res.Rows(0)(0).ToString & " rel=" & rel.ToString & " App=" & APP & " NomeFile=" & Path.GetFileName(nomefile))
         End If
 
@@ -551,7 +554,7 @@ Public Class AutoUpload
         con = Nothing
 
 
-    End Sub
+    End Function
 
     Public Function StoredProcedureTable(ByVal SqlText As String, ByVal Connessione As SqlClient.SqlConnection, ByVal parametri() As SqlClient.SqlParameter, Optional ByVal TimeOut As Integer = 60) As DataTable
 
@@ -606,7 +609,7 @@ Public Class AutoUpload
             Return ris
 
         Catch ex As Exception
-            Dim m As String = ex.Message
+            Mess("Errore dati su Azure: " & ex.Message)
         End Try
 
         Return Nothing
@@ -918,7 +921,7 @@ Public Class AutoUpload
         Dim relSetup As System.Version = System.Version.Parse(System.Diagnostics.FileVersionInfo.GetVersionInfo("\Progetti\AutoUpdate\AutoUpdate\bin\Release\AutoUpdate.exe").FileVersion)
 
         Mess("Release Setup " & relSetup.ToString)
-        aggiornaAzure(App.Nome, NomefileSetup, rel, destinatario, relSetup.ToString)
+        If Not aggiornaAzure(App.Nome, NomefileSetup, rel, destinatario, relSetup.ToString) Then Exit Sub
 
         Mess("Operazione Completata")
 
@@ -1007,6 +1010,8 @@ Public Class AutoUpload
                 Compression.ZipFile.ExtractToDirectory(fn, _cartellaAPP)
             Catch ex As Exception
                 Mess("Errore Estrazione files dallo zip: " & ex.Message)
+                Threading.Thread.Sleep(10000)
+                Exit Sub
             End Try
 
             ' CReo l'icona sul desktop

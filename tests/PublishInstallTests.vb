@@ -95,6 +95,17 @@ Public Class PublishInstallTests
     End Sub
 
     <Fact>
+    Public Sub PublishWithAWrongSqlPasswordIsNotReportedCompleted()
+        NuovaRelease(Avvisi, "Avvisi Client.exe")
+        _f._passwordSql = "sbagliata"
+
+        _f.CreaZipAvvisi(Avvisi, "", "IMPRESA5")
+
+        Assert.Contains("Errore dati su Azure: Login failed", _f.TextBox1.Text)
+        Assert.DoesNotContain("Operazione Completata", _f.TextBox1.Text)
+    End Sub
+
+    <Fact>
     Public Sub SameReleaseIsNotPublishedTwice()
         Dim rel As String = NuovaRelease(Avvisi, "Avvisi Client.exe")
         _f.CreaZipAvvisi(Avvisi, "", "IMPRESA4")
@@ -148,6 +159,19 @@ Public Class PublishInstallTests
         Chiama(f, "DistribuzioneToolStripMenuItem1_Click", Nothing, EventArgs.Empty)
 
         Installata("/opt/AvvisiDistribuzione", "AvvisiDistribuzione.exe", "Avvisi per i Distributori", rel, "distrSetup" & rel & ".Zip")
+    End Sub
+
+    <Fact>
+    Public Sub CorruptPackageIsNeitherReportedInstalledNorRun()
+        Dim rel As String = PubblicaPerCliente("/opt/AvvisiClient")
+        File.WriteAllText("/tmp/autoupdate-stubs/ftp/updates.example/AvvisiUpdate/AvvisiSetup" & rel & ".zip", "non uno zip")
+        Dim f As New AutoUpload With {._userSql = "cliente", ._passwordSql = "cliente-pw"}
+
+        Chiama(f, "SetupToolStripMenuItem_Click")
+
+        Assert.Contains("Errore Estrazione files dallo zip", f.TextBox1.Text)
+        Assert.DoesNotContain("successo", f.TextBox1.Text)
+        Assert.DoesNotContain("Avvio App", f.TextBox1.Text)
     End Sub
 
     <Fact>
