@@ -181,7 +181,7 @@ Public Class AutoUpload
             ' effettuo il ctr delle dir
             For Each dir As String In My.Computer.FileSystem.GetDirectories(cart)
 
-                verificaFile(dir)
+                If verificaFile(dir) = False Then ris = False
 
             Next
 
@@ -225,8 +225,8 @@ Public Class AutoUpload
 
                     Case "icon"
                         If IO.File.Exists(voce(1)) Then
-                            Dim Ico As New System.Drawing.IconConverter
-                            Ico.ConvertFrom(voce(1))
+                            Dim Ico As New System.Drawing.Icon(voce(1))
+                            Me.Icon = Ico
                         End If
 
                     Case "wait"
@@ -246,7 +246,9 @@ Public Class AutoUpload
                         If IO.File.Exists(voce(1)) Then
 
                             Using InFile As StreamReader = New StreamReader(voce(1))
-                                _elenco.Add(InFile.ReadLine)
+                                Do Until InFile.EndOfStream
+                                    _elenco.Add(InFile.ReadLine)
+                                Loop
                             End Using
                         End If
 

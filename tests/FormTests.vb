@@ -52,8 +52,13 @@ Public Class FormTests
     <Fact>
     Public Sub ReadsParametersFromKeyValuePairs()
         Dim f As New AutoUpload
+        Dim icona As String = Path.Combine(Path.GetTempPath(), "prova.ico")
+        Using s As FileStream = File.Create(icona)
+            Drawing.SystemIcons.Question.Save(s)
+        End Using
         Dim param As New Collections.ObjectModel.Collection(Of String)
         param.Add("command=zippa;usersql=utente;passwordsql=segreta;user=ftpuser;password=ftppass;nomeapp=Prova")
+        param.Add("icon=" & icona)
 
         f.CaricaParametri(param)
 
@@ -63,6 +68,7 @@ Public Class FormTests
         Assert.Equal("ftpuser", f._user)
         Assert.Equal("ftppass", f._password)
         Assert.Equal("Auto Update Prova", f.Text)
+        Assert.Equal(Drawing.SystemIcons.Question.Size, f.Icon.Size)
     End Sub
 
     <Fact>
