@@ -695,7 +695,7 @@ Public Class AutoUpload
 #Region " Form loader "
 
     ' se si è in modalità update, al termine dell'esecuzione riparte l'app (gestita da setup)
-    Private Sub AutoUpload_Activated(sender As Object, e As System.EventArgs) Handles MyBase.Shown
+    Private Sub AutoUpload_Shown(sender As Object, e As System.EventArgs) Handles MyBase.Shown
 
         ' Carica i parametri
         CaricaParametri()
@@ -712,7 +712,7 @@ Public Class AutoUpload
                 Me._userSql = "XXAAA"
                 Me._passwordSql = "<PASSWORD>"
                 Me._command = "shell"
-                AutoUpload_Activated(sender, e)
+                AutoUpload_Shown(sender, e)
             Case "installa"
                 SetupToolStripMenuItem_Click()
                 End
