@@ -368,7 +368,7 @@ Public Class AutoUpload
 
             End If
 
-            Mess("Ultima release " & rel.ToString)
+            Mess("Ultima release " & rel)
 
         End If
 
@@ -401,7 +401,7 @@ Public Class AutoUpload
         End If
 
         'Ottengo il PercorsoAvvisiSetup e il relativo nome del file da mettere sul server fpt
-        Dim NomefileSetup As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\AvvisiSetup" & rel.ToString & ".zip"
+        Dim NomefileSetup As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\AvvisiSetup" & rel & ".zip"
 
         If System.IO.File.Exists(NomefileSetup) Then
             System.IO.File.Delete(NomefileSetup)
@@ -452,7 +452,7 @@ Public Class AutoUpload
         End If
 
         'Ottengo il PercorsoAvvisiSetup e il relativo nome del file da mettere sul server fpt
-        Dim NomefileSetup As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\DistrSetup" & rel.ToString & ".zip"
+        Dim NomefileSetup As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\DistrSetup" & rel & ".zip"
 
         If System.IO.File.Exists(NomefileSetup) Then
             System.IO.File.Delete(NomefileSetup)
@@ -510,7 +510,7 @@ Public Class AutoUpload
                     nomefile = ""
                 End If
 
-                Mess("Ultima release pubblicata per '" & destinatario & "' = " & rel.ToString)
+                Mess("Ultima release pubblicata per '" & destinatario & "' = " & rel)
 
                 OttieniRelease = rel
             Else
@@ -549,7 +549,7 @@ Public Class AutoUpload
 
         aggiornaAzure = Not res Is Nothing AndAlso res.Rows.Count = 1
         If aggiornaAzure Then
-            Mess("Inserimento nuova release: id=" & res.Rows(0)(0).ToString & " rel=" & rel.ToString & " App=" & APP & " NomeFile=" & Path.GetFileName(nomefile))
+            Mess("Inserimento nuova release: id=" & res.Rows(0)(0).ToString & " rel=" & rel & " App=" & APP & " NomeFile=" & Path.GetFileName(nomefile))
         End If
 
         con.Dispose()
@@ -764,7 +764,7 @@ Public Class AutoUpload
     ' inserisce le credenziali x accedere con le informazioni giuste
     Private Sub InserisciCredenzialiToolStripMenuItem_Click(sender As System.Object, e As System.EventArgs) Handles InserisciCredenzialiToolStripMenuItem.Click
 
-        Dim pw As String = InputBox("Inserire credenziali per accedere", "password").ToString.ToLower
+        Dim pw As String = InputBox("Inserire credenziali per accedere", "password").ToLower
 
         If pw = "<password>" Then
             Dati.ShowDialog()
@@ -901,7 +901,7 @@ Public Class AutoUpload
         End If
 
         'Ottengo il PercorsoAvvisiSetup e il relativo nome del file da mettere sul server fpt
-        Dim NomefileSetup As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\" & App.Nome & "Setup" & rel.ToString & ".Zip"
+        Dim NomefileSetup As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\" & App.Nome & "Setup" & rel & ".Zip"
 
         If System.IO.File.Exists(NomefileSetup) Then
             System.IO.File.Delete(NomefileSetup)
