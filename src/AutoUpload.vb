@@ -225,8 +225,7 @@ Public Class AutoUpload
 
                     Case "icon"
                         If IO.File.Exists(voce(1)) Then
-                            Dim Ico As New System.Drawing.Icon(voce(1))
-                            Me.Icon = Ico
+                            Me.Icon = New System.Drawing.Icon(voce(1))
                         End If
 
                     Case "wait"
@@ -578,7 +577,6 @@ Public Class AutoUpload
 
             Dim da As New SqlDataAdapter(SqlText, Connessione)
             Dim cb As New SqlCommandBuilder(da)
-            Dim m As String
 
             Try
                 ' aggiungo gli eventuali parametri inviati dalla procedure 
@@ -593,11 +591,9 @@ Public Class AutoUpload
                 Try
                     da.Fill(ris)
                 Catch ex As Exception
-                    m = ex.Message
                     Mess("Errore dati su Azure: " & ex.Message)
                 End Try
             Catch ex1 As Exception
-                m = "Errore: " & ex1.Message
                 Return Nothing
             End Try
 
@@ -631,7 +627,6 @@ Public Class AutoUpload
             End If
 
             Dim WshShell As IWshRuntimeLibrary.WshShell = New IWshRuntimeLibrary.WshShell
-            Dim desktopPath As String = Environment.GetFolderPath(Environment.SpecialFolder.DesktopDirectory)
             Dim Shortcut As IWshRuntimeLibrary.IWshShortcut = CType(WshShell.CreateShortcut(nomeFileLink), IWshRuntimeLibrary.IWshShortcut)
 
             Shortcut.TargetPath = PathExe
